@@ -35,7 +35,7 @@ Module Module1
                 ' Every variable the lambda uses is declared inside the loop body, so each task
                 ' captures its own park's values. All parks are then queried at the same time, one
                 ' task per park.
-                Dim task = Task.Run(
+                Dim task As Task = Task.Run(
                     Sub()
 
                         Dim facturado_equinsa As Double = 0

@@ -212,8 +212,8 @@ WHERE imppencob>1 and
         Dim pendiente_caja As Double = 0
         Dim pendiente_trans As Double = 0
         Dim pendiente_banco As Double = 0
-        ' On any failure the catch returns whatever total_cobrar held at that point, and
-        ' anadir_datos is not called. The park's previous day snapshot therefore stays in place.
+        ' On any failure the catch throws the error on, so neither anadir_datos nor the month
+        ' snapshot runs and the park keeps its previous rows.
         Try
 
             Using conexionWeb As New MySqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("velmeren").ConnectionString)
@@ -279,7 +279,7 @@ WHERE imppencob>1 and
             myReaderP.Close()
             anadir_datos(parking, total, rotacion, pendiente_reserva, abonado_reserva, facturado, efectivo, tarjeta, otros, caja, atm, abonos, Media, total_cobrar, cobrado, pendiente, pendiente_caja, pendiente_trans, pendiente_banco, frotacion)
         Catch ex As Exception
-            total = 0
+            Throw
         End Try
 
         Return total_cobrar

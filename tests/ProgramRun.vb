@@ -11,7 +11,7 @@ Public Class ProgramRun
 
     Public Sub New()
         Run("psql", "-q", "-v", "ON_ERROR_STOP=1", "-h", "127.0.0.1", "-U", "estadocaja", "-d", "dratetor", "-f", "seed-postgresql.sql")
-        Run("mariadb", "-h", "127.0.0.1", "-u", "estadocaja", "-pestadocaja", "-e", "source seed-mariadb.sql")
+        Run("mariadb", "-e", "source seed-mariadb.sql")
         Run("dotnet", "run", "--project", "../src", "--no-build", "-p:SqlServerStandIn=true")
     End Sub
 

@@ -42,8 +42,9 @@ Public Class SnapshotTests
 
     <Fact>
     Public Sub OnlyActiveParksOfKnownSystemsAreWrittenAndAFailedParkKeepsItsRows()
-        Assert.Equal("1,2,7", Query("SELECT string_agg(idparking::text, ',' ORDER BY idparking) FROM dbo.estado_admin"))
-        Assert.Equal("1,2,7", Query("SELECT string_agg(idparking::text, ',' ORDER BY idparking) FROM dbo.estado_admin_mes"))
-        Assert.Equal("99|99.00", Query("SELECT d.total, m.facturado FROM dbo.estado_admin d JOIN dbo.estado_admin_mes m USING (idparking) WHERE idparking = 7"))
+        Assert.Equal("1,2,7,8", Query("SELECT string_agg(idparking::text, ',' ORDER BY idparking) FROM dbo.estado_admin"))
+        Assert.Equal("1,2,7,8", Query("SELECT string_agg(idparking::text, ',' ORDER BY idparking) FROM dbo.estado_admin_mes"))
+        Assert.Equal("7|99|99.00" & vbLf & "8|99|99.00",
+                     Query("SELECT idparking, d.total, m.facturado FROM dbo.estado_admin d JOIN dbo.estado_admin_mes m USING (idparking) WHERE idparking IN (7, 8) ORDER BY idparking"))
     End Sub
 End Class

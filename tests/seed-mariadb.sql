@@ -31,6 +31,10 @@ INSERT INTO complete_bookings VALUES (20, NULL, NULL, @now_utc, @now_utc, 1500, 
     (20, NULL, NULL, @now_utc, @now_utc, 70, 3), (10, 5, 'TelPark', @now_utc, @now_utc, 200, 2);
 
 USE `3access`;
+-- Park 8's login may read the month's payments only, so its day query is refused.
+CREATE USER IF NOT EXISTS 'cobros'@'%' IDENTIFIED BY 'cobros';
+GRANT SELECT ON payment TO 'cobros'@'%';
+GRANT SELECT ON payment_product TO 'cobros'@'%';
 DELETE FROM presentCredential;
 DELETE FROM client;
 DELETE FROM fare;

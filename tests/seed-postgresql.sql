@@ -5,7 +5,7 @@ DELETE FROM parking;
 DELETE FROM estado_admin;
 DELETE FROM estado_admin_mes;
 -- 1 and 2 are processed; 3 is inactive, 4 an S.L, 5 has no connectionstring2, 6 another system,
--- 7's own database refuses its login. 1 and 7 have earlier snapshot rows.
+-- 7's own database refuses its login, 8's refuses its day query. 1, 7 and 8 have earlier snapshot rows.
 INSERT INTO parking VALUES
     (1, 'Centro', 1, 'Equinsa', 'saga', 10, '127.0.0.1', 'estadocaja', 'estadocaja'),
     (2, 'Estación', 1, 'ImasDtres', '3access', 20, '127.0.0.1', 'estadocaja', 'estadocaja'),
@@ -13,9 +13,10 @@ INSERT INTO parking VALUES
     (4, 'Garajes S.L', 1, 'Equinsa', 'saga', 10, '127.0.0.1', 'estadocaja', 'estadocaja'),
     (5, 'Sin conexión', 1, 'Equinsa', NULL, 10, '127.0.0.1', 'estadocaja', 'estadocaja'),
     (6, 'Otro sistema', 1, 'Otro', 'saga', 10, '127.0.0.1', 'estadocaja', 'estadocaja'),
-    (7, 'Clave errónea', 1, 'Equinsa', 'saga', 10, '127.0.0.1', 'estadocaja', 'errónea');
-INSERT INTO estado_admin (idparking, ultima_actualizacion, total) VALUES (1, '2026-01-01', 99), (7, '2026-01-01', 99);
-INSERT INTO estado_admin_mes (idparking, ultima_actualizacion, facturado) VALUES (1, '2026-01-01', 99), (7, '2026-01-01', 99);
+    (7, 'Clave errónea', 1, 'Equinsa', 'saga', 10, '127.0.0.1', 'estadocaja', 'errónea'),
+    (8, 'Solo cobros', 1, 'ImasDtres', '3access', 20, '127.0.0.1', 'cobros', 'cobros');
+INSERT INTO estado_admin (idparking, ultima_actualizacion, total) VALUES (1, '2026-01-01', 99), (7, '2026-01-01', 99), (8, '2026-01-01', 99);
+INSERT INTO estado_admin_mes (idparking, ultima_actualizacion, facturado) VALUES (1, '2026-01-01', 99), (7, '2026-01-01', 99), (8, '2026-01-01', 99);
 
 \c saga
 SET search_path = dbo, public;

@@ -4,10 +4,10 @@ Module Module1
     Dim myCommand As SqlCommand
     Dim myConnection As SqlConnection
     Sub Main()
-        bscar_parkings()
+        buscar_parkings()
 
     End Sub
-    Sub bscar_parkings()
+    Sub buscar_parkings()
         ' Built once for the current month before any task starts. Every task reads this same
         ' table, filtered by its own imasdtres_id.
         Dim Dtdatosrotacion As DataTable = ObtenerDatosReservasYRotaciones(Year(Now), Month(Now))

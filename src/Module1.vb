@@ -38,7 +38,7 @@ Module Module1
                 Dim task As Task = Task.Run(
                     Sub()
 
-                        Dim facturado_equinsa As Double = 0
+                        Dim total_cobrar_mes As Double = 0
 
                         If myconnectionstring Is Nothing = False Then
 
@@ -52,16 +52,16 @@ Module Module1
                                         ' The day query returns the subscription total still to
                                         ' collect. That value goes into the month snapshot's
                                         ' abonados column, not into any takings figure.
-                                        facturado_equinsa = Buscar_datos_equinsa(parking, myconn)
-                                        Buscar_datos_equinsa_mes(parking, myconn, facturado_equinsa, Dtdatosrotacion, imasdetres_id)
+                                        total_cobrar_mes = Buscar_datos_equinsa(parking, myconn)
+                                        Buscar_datos_equinsa_mes(parking, myconn, total_cobrar_mes, Dtdatosrotacion, imasdetres_id)
                                     End Using
 
                                 ElseIf equipo = "ImasDtres" Then
 
                                     myconnectionstring = "Server=" & ip & ";User ID=" & bbdd_user & ";Password=" + bbdd_pass + ";Persist Security Info=True;Database=3access;Connect Timeout=60"
                                     Using myConn As New MySqlConnection(myconnectionstring)
-                                        facturado_equinsa = Buscar_datos_imasdtres(parking, myConn, imasdetres_id)
-                                        Buscar_datos_imasdtres_mes(parking, myConn, imasdetres_id, facturado_equinsa, Dtdatosrotacion)
+                                        total_cobrar_mes = Buscar_datos_imasdtres(parking, myConn, imasdetres_id)
+                                        Buscar_datos_imasdtres_mes(parking, myConn, imasdetres_id, total_cobrar_mes, Dtdatosrotacion)
                                     End Using
                                 End If
 

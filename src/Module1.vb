@@ -2,7 +2,6 @@ Imports System.Data.SqlClient
 Imports MySqlConnector
 Module Module1
     Dim myCommand As SqlCommand
-    Dim myConnection As SqlConnection
     Sub Main()
         buscar_parkings()
 
@@ -68,8 +67,6 @@ Module Module1
                             Catch ex As Exception
                                 ' A failure for one park is absorbed here. That park keeps its
                                 ' previous snapshot rows, and WaitAll never sees the error.
-                                Dim hola As String
-                                hola = ex.ToString
 
                             End Try
                         End If
@@ -337,7 +334,6 @@ WHERE imppencob>1 and
     Sub Buscar_datos_equinsa_mes(parking As String, myConn As SqlConnection, total_cobrar_mes As Double, dtResultados As DataTable, imasdetres_id As Integer)
         Dim total As Double = 0
         Dim rotacion As Double = 0
-        Dim facturado As Double = 0
         Dim rotacion_apps As Double = 0
         Dim reservas As Double = 0
 
@@ -402,7 +398,6 @@ WHERE imppencob>1 and
         Dim rotacion As Double = 0
         Dim reservas As Double = 0
         Dim rotacion_apps As Double = 0
-        Dim abonados As Double = 0
 
         Try
             If myconn.State = ConnectionState.Closed Then
@@ -487,9 +482,6 @@ WHERE
             anadir_datos_mes(parking, total, total_cobrar_mes, rotacion, rotacion_apps, reservas)
 
         Catch ex As Exception
-            Dim hola As String
-
-            hola = ex.ToString
 
         End Try
     End Sub

@@ -10,11 +10,11 @@ Module Module1
         ' Built once for the current month before any task starts. Every task reads this same
         ' table, filtered by its own imasdtres_id.
         Dim Dtdatosrotacion As DataTable = ObtenerDatosReservasYRotaciones(Year(Now), Month(Now))
-        Using myConnection2 As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("DratetorConnectionString").ConnectionString)
+        Using myConnection As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("DratetorConnectionString").ConnectionString)
             Dim myReader As SqlDataReader
-            myConnection2.Open()
+            myConnection.Open()
             ' Only active parks whose name does not contain "S.L" are processed.
-            myCommand = New SqlCommand("Select * from parking where activo=1 and nombre not like '%S.L%' order by nombre", myConnection2)
+            myCommand = New SqlCommand("Select * from parking where activo=1 and nombre not like '%S.L%' order by nombre", myConnection)
             myReader = myCommand.ExecuteReader()
             Dim tasks As New List(Of Task)
             While myReader.Read()
